@@ -62,7 +62,7 @@ Public Class cls_ScpiTcp
         Me.sock = New TcpClient()
         Me.sock.SendTimeout = Me.timeout_send_ms
         Me.sock.ReceiveTimeout = Me.timeout_receive_ms
-        Dim conn = Me.sock.BeginConnect(Me.ip, Me.port, New AsyncCallback(AddressOf Me.sock.EndConnect), Me.sock)
+        Dim conn = Me.sock.BeginConnect(Me.ip, Me.port, Nothing, Nothing)
 
         ' Auf Verbindungsaufbau warten
         If Not conn.AsyncWaitHandle.WaitOne(Me.timeout_connect_ms, True) Then
@@ -72,6 +72,7 @@ Public Class cls_ScpiTcp
 
         ' Reader und Writer initialisieren
         Try
+            Me.sock.EndConnect(conn)
             Me.reader = New StreamReader(Me.sock.GetStream())
             Me.writer = New StreamWriter(Me.sock.GetStream())
         Catch ex As Exception
