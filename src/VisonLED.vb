@@ -11,7 +11,7 @@ Imports System.IO
 Public Class VisonLED
 
 #Region "Variablen"
-    Public Shared ReadOnly Farben As String() = {"Rot", "Grün", "Gelb", "kein Licht", "nur Licht"}
+    Private Shared ReadOnly Farben As String() = {"Rot", "Grün", "Gelb", "kein Licht", "nur Licht"}
     ''' <summary>
     ''' A colour channel counts as lit from this value on.
     ''' </summary>

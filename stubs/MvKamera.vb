@@ -9,7 +9,8 @@ Public Class MvKamera
     Private offen As Boolean
 
     ''' <summary>
-    ''' Opens the camera; False when the picture setting names no file.
+    ''' Opens the camera (there is one, whatever the number); False when the picture setting names
+    ''' no file.
     ''' </summary>
     Public Function Oeffnen(ByVal nummer As Integer) As Boolean
         offen = System.IO.File.Exists(Environment.GetEnvironmentVariable("DEVICELIB_KAMERA_BILD"))

@@ -19,16 +19,15 @@
 static int board = -1;
 static int verbindung[ADRESSEN];
 
-static void trennen(void)
+static void trennen(int addr)
 {
-    for (int i = 0; i < ADRESSEN; i++) {
-        if (verbindung[i] > 0)
-            close(verbindung[i]);
-        verbindung[i] = 0;
-    }
+    if (verbindung[addr] > 0)
+        close(verbindung[addr]);
+    verbindung[addr] = 0;
 }
 
-/* The connection to a device is made on first use and kept; -1 when it cannot be made. */
+/* The connection to a device is made on first use and kept until an error; -1 when it cannot be
+ * made. */
 static int geraet(int addr)
 {
     const char *basis = getenv("DEVICELIB_GPIB_PORTBASIS");
@@ -65,7 +64,8 @@ void ieee_initialize(int addr, int level)
 {
     (void)addr;
     (void)level;
-    trennen();
+    for (int i = 0; i < ADRESSEN; i++)
+        trennen(i);
 }
 
 /* A write first drops any reply that was not read. status 0 is success. */
@@ -79,8 +79,10 @@ void ieee_send(int addr, const char *s, int slen, int *status)
     while (bereit(fd, 0) && read(fd, rest, sizeof rest) > 0)
         ;
     size_t n = slen < 0 ? strlen(s) : (size_t)slen;
-    if (write(fd, s, n) == (ssize_t)n && write(fd, "\n", 1) == 1)
+    if (send(fd, s, n, MSG_NOSIGNAL) == (ssize_t)n && send(fd, "\n", 1, MSG_NOSIGNAL) == 1)
         *status = 0;
+    else
+        trennen(addr);
 }
 
 /* Writes the next line into r (at most maxlen characters) and its length into slen. */
@@ -94,8 +96,10 @@ void ieee_enter(char *r, int maxlen, int *slen, int addr, int *status)
     if (fd < 0)
         return;
     for (;;) {
-        if (!bereit(fd, TIMEOUT_MS) || read(fd, &c, 1) != 1)
+        if (!bereit(fd, TIMEOUT_MS) || read(fd, &c, 1) != 1) {
+            trennen(addr);
             return;
+        }
         if (c == '\n')
             break;
         if (n < maxlen)
