@@ -52,7 +52,9 @@ Public Class EltroTecLedTests
         Assert.Equal({255, 128, 0, 900}, {CInt(rgb.red), CInt(rgb.green), CInt(rgb.blue), rgb.intensity})
         Assert.True(led.Reset())
         Assert.True(led.Disconnect())
-        Assert.Equal({"GETHW", "CAPTURE", "GETRGBI03", "RESET"}, befehle)
+        ' A byte sent while the port is being opened can be lost on the pseudo-terminal; the driver
+        ' then sends the command again, so the commands are compared from the answered GETHW on.
+        Assert.Equal({"GETHW", "CAPTURE", "GETRGBI03", "RESET"}, befehle.Skip(befehle.LastIndexOf("GETHW")))
     End Sub
 
     <Fact>
