@@ -36,7 +36,7 @@ Public Class cls_Keysight34461A
     ''' </summary>
     Public Overrides Function isAktiv() As Boolean
         Try
-            con.SendReceive("*IDN?")
+            con.SendReceive("*IDN?" + vbLf)
         Catch ex As Exception
             Return False
         End Try

@@ -1,6 +1,8 @@
 ' Stand-in for the ADLINK GPIB driver's declarations (DeviceLib.adgpib.GPIB). No board can be had
 ' here: the device at primary address N is reached over TCP at 127.0.0.1, port
 ' DEVICELIB_GPIB_PORTBASIS + N. A message is one line ended by a line feed (standing in for EOI).
+' As on the bus, a device talks only when addressed to: a read sends the request line "++read eoi",
+' the device answers it with the reply to its last command, and a new command discards an unread reply.
 Imports System.Net.Sockets
 
 Namespace adgpib
@@ -42,28 +44,24 @@ Namespace adgpib
         End Function
 
         ''' <summary>
-        ''' Device clear: replies the device sent and nobody read are dropped.
+        ''' Device clear: nothing waits on the connection, as a device answers only a read request.
         ''' </summary>
         Public Shared Function ilclr(ByVal ud As Integer) As Integer
-            Return Ausfuehren(Sub() Verwerfen(geraete(ud)))
+            Return Ausfuehren(Sub() geraete(ud).Flush())
         End Function
 
         Public Shared Function ilwrt(ByVal ud As Integer, ByVal buf As String, ByVal cnt As Integer) As Integer
-            Return Ausfuehren(Sub()
-                                  Dim strom As NetworkStream = geraete(ud)
-                                  Verwerfen(strom)
-                                  Dim daten As Byte() = System.Text.Encoding.ASCII.GetBytes(Left(buf, cnt) & vbLf)
-                                  strom.Write(daten, 0, daten.Length)
-                              End Sub)
+            Return Ausfuehren(Sub() Schreiben(geraete(ud), Left(buf, cnt)))
         End Function
 
         ''' <summary>
-        ''' Writes the next line into the caller's buffer, as the driver writes into the string it
-        ''' is handed: at most cnt characters, the rest of the buffer stays as it was.
+        ''' Asks the device for its reply and writes it into the caller's buffer, as the driver writes
+        ''' into the string it is handed: at most cnt characters, the rest of the buffer stays as it was.
         ''' </summary>
         Public Shared Function ilrd(ByVal ud As Integer, ByRef buf As String, ByVal cnt As Integer) As Integer
             Dim gelesen As String = Nothing
             Ausfuehren(Sub()
+                           Schreiben(geraete(ud), "++read eoi")
                            Dim zeile As New System.Text.StringBuilder
                            Dim b As Integer = geraete(ud).ReadByte()
                            While b <> 10
@@ -89,10 +87,9 @@ Namespace adgpib
             Return ibsta
         End Function
 
-        Private Shared Sub Verwerfen(ByVal strom As NetworkStream)
-            While strom.DataAvailable
-                strom.ReadByte()
-            End While
+        Private Shared Sub Schreiben(ByVal strom As NetworkStream, ByVal zeile As String)
+            Dim daten As Byte() = System.Text.Encoding.ASCII.GetBytes(zeile & vbLf)
+            strom.Write(daten, 0, daten.Length)
         End Sub
 #End Region
 

@@ -2,6 +2,8 @@
  * Stand-in for IEEE_32M.DLL, the IEEE-488 board driver that Module1.vb declares. No board can be
  * had here: the device at primary address N is reached over TCP at 127.0.0.1, port
  * DEVICELIB_GPIB_PORTBASIS + N. A message is one line ended by a line feed (standing in for EOI).
+ * As on the bus, a device talks only when addressed to: a read sends the request line "++read eoi",
+ * the device answers it with the reply to its last command, and a new command discards an unread reply.
  * Only the five functions that cls_gpib calls; DeviceLib.dll.config maps the DLL's names to these.
  * The stand-in has one board, number 0.
  */
@@ -68,16 +70,13 @@ void ieee_initialize(int addr, int level)
         trennen(i);
 }
 
-/* A write first drops any reply that was not read. status 0 is success. */
+/* status 0 is success. */
 void ieee_send(int addr, const char *s, int slen, int *status)
 {
     int fd = geraet(addr);
-    char rest[256];
     *status = 8;
     if (fd < 0)
         return;
-    while (bereit(fd, 0) && read(fd, rest, sizeof rest) > 0)
-        ;
     size_t n = slen < 0 ? strlen(s) : (size_t)slen;
     if (send(fd, s, n, MSG_NOSIGNAL) == (ssize_t)n && send(fd, "\n", 1, MSG_NOSIGNAL) == 1)
         *status = 0;
@@ -85,7 +84,8 @@ void ieee_send(int addr, const char *s, int slen, int *status)
         trennen(addr);
 }
 
-/* Writes the next line into r (at most maxlen characters) and its length into slen. */
+/* Asks the device for its reply and writes it into r (at most maxlen characters) and its length
+ * into slen. */
 void ieee_enter(char *r, int maxlen, int *slen, int addr, int *status)
 {
     int fd = geraet(addr);
@@ -95,6 +95,10 @@ void ieee_enter(char *r, int maxlen, int *slen, int addr, int *status)
     *status = 8;
     if (fd < 0)
         return;
+    if (send(fd, "++read eoi\n", 11, MSG_NOSIGNAL) != 11) {
+        trennen(addr);
+        return;
+    }
     for (;;) {
         if (!bereit(fd, TIMEOUT_MS) || read(fd, &c, 1) != 1) {
             trennen(addr);

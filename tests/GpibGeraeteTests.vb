@@ -108,6 +108,7 @@ Public Class GpibGeraeteTests
     Public Sub Martel3001_gibt_aus_und_liest_ein()
         Using geraet As Instrument = Instrument.Gpib(7)
             geraet.Antworten("ISO_MEAS DCI") = "OK"
+            geraet.Antworten("ISO_MEAS DC10V") = "OK"
             geraet.Antworten("VAL?") = "4.998E+00,V"
             Dim kal As cls_kalibrator = cls_kalibrator.Create({"martel3001", "0", "7"})
             kal.Connect()

@@ -6,7 +6,8 @@ Imports System.Threading
 
 ''' <summary>
 ''' Plays an instrument on 127.0.0.1: reads line-ended commands, records them and answers those
-''' that the test gives a reply for.
+''' that the test gives a reply for. A GPIB device holds its reply until the read request
+''' "++read eoi"; a new command discards a reply that was not read.
 ''' </summary>
 Public Class Instrument
     Implements IDisposable
@@ -14,6 +15,7 @@ Public Class Instrument
     Public ReadOnly Antworten As New Dictionary(Of String, String)
     Private ReadOnly empfangen As New List(Of String)
     Private ReadOnly listener As TcpListener
+    Private lesenAufAnfrage As Boolean
 
     Public Sub New(Optional ByVal port As Integer = 0)
         listener = New TcpListener(IPAddress.Loopback, port)
@@ -36,7 +38,7 @@ Public Class Instrument
     ''' The instrument that the GPIB stand-ins reach at primary address adresse.
     ''' </summary>
     Public Shared Function Gpib(ByVal adresse As Integer) As Instrument
-        Return New Instrument(Integer.Parse(Environment.GetEnvironmentVariable("DEVICELIB_GPIB_PORTBASIS")) + adresse)
+        Return New Instrument(Integer.Parse(Environment.GetEnvironmentVariable("DEVICELIB_GPIB_PORTBASIS")) + adresse) With {.lesenAufAnfrage = True}
     End Function
 
     Public ReadOnly Property Port As String
@@ -62,12 +64,23 @@ Public Class Instrument
         Try
             Dim reader As New IO.StreamReader(client.GetStream())
             Dim zeile As String = reader.ReadLine()
+            Dim offen As String = Nothing
             While zeile IsNot Nothing
-                SyncLock empfangen
-                    empfangen.Add(zeile)
-                End SyncLock
                 Dim antwort As String = Nothing
-                If Antworten.TryGetValue(zeile, antwort) Then
+                If lesenAufAnfrage AndAlso zeile = "++read eoi" Then
+                    antwort = offen
+                    offen = Nothing
+                Else
+                    SyncLock empfangen
+                        empfangen.Add(zeile)
+                    End SyncLock
+                    Antworten.TryGetValue(zeile, antwort)
+                    If lesenAufAnfrage Then
+                        offen = antwort
+                        antwort = Nothing
+                    End If
+                End If
+                If antwort IsNot Nothing Then
                     Dim daten As Byte() = Text.Encoding.ASCII.GetBytes(antwort & vbLf)
                     client.GetStream().Write(daten, 0, daten.Length)
                 End If

@@ -23,16 +23,18 @@ Public Class TcpGeraeteTests
     <Fact>
     Public Sub Keysight34461A_misst_mit_und_ohne_Bereich()
         Using geraet As New Instrument()
+            geraet.Antworten("*IDN?") = "Keysight Technologies,34461A"
             geraet.Antworten(":MEAS:VOLT:DC?") = "+1.25000000E+00"
             geraet.Antworten(":MEAS:CURR:AC? 0.1") = "-2.5E-03"
             geraet.Antworten(":SYST:ERR?") = "+0,""No error"""
             Dim mm As cls_Multimeter = cls_Multimeter.Create({"keysight34461a", "127.0.0.1", geraet.Port})
             mm.Connect()
+            Assert.True(mm.isAktiv())
             Assert.Equal(1.25, mm.getSpannungDC(0))
             Assert.Equal(-0.0025, mm.getStromAC(0.1))
             Assert.Equal("+0,""No error""", mm.GetError())
             mm.Disconnect()
-            Assert.Equal({":MEAS:VOLT:DC?", ":MEAS:CURR:AC? 0.1", ":SYST:ERR?"}, geraet.Befehle(3))
+            Assert.Equal({"*IDN?", ":MEAS:VOLT:DC?", ":MEAS:CURR:AC? 0.1", ":SYST:ERR?"}, geraet.Befehle(4))
         End Using
     End Sub
 
