@@ -115,8 +115,8 @@ Module Module1
 
     ''' <summary>
     ''' count is a byte count packed two per Short, so ceil(count/2) elements are copied from buf
-    ''' starting at index 1. temp holds 32768 Shorts, so a count above 65534 runs the loop past its
-    ''' end.
+    ''' starting at index 1 into temp from index 0, where the DLL starts sending. temp holds 32768
+    ''' Shorts, so a count above 65536 runs the loop past its end.
     ''' </summary>
     Public Sub tarray(ByRef buf As Object, count As Integer, eoi As Short, ByRef status As Short)
 
@@ -133,15 +133,16 @@ Module Module1
             lim = (count / 2) + 1
         End If
         For i = 1 To lim
-            temp(i) = buf(i)
+            temp(i - 1) = buf(i)
         Next i
         IEtarray(temp(0), count, eoi, x)
         status = x
     End Sub
 
     ''' <summary>
-    ''' The DLL fills temp and reports the received byte count in l. Then ceil(l/2) Shorts are
-    ''' copied into buf from index 1, so l 7 copies 4, and buf must be large enough for that.
+    ''' The DLL fills temp from index 0 and reports the received byte count in l. Then ceil(l/2)
+    ''' Shorts are copied into buf from index 1, so l 7 copies 4, and buf must be large enough for
+    ''' that.
     ''' </summary>
     Public Sub rarray(ByRef buf As Object, count As Integer, ByRef l As Short, ByRef status As Short)
 
@@ -159,7 +160,7 @@ Module Module1
             lim = (l / 2) + 1
         End If
         For i = 1 To lim
-            buf(i) = temp(i)
+            buf(i) = temp(i - 1)
         Next i
     End Sub
 

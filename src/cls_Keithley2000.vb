@@ -62,10 +62,11 @@ Public Class cls_Keithley2000
         ' For a Double, "= Nothing" compares with 0. Range 0 selects autoranging and any other
         ' value fixes the range.
         If Not range = Nothing Then
-            ' Autorange is switched off before the range is set, and READ? follows on the same
-            ' line, so the reading uses the new range. en-US formatting gives a decimal point,
-            ' e.g. 0.1 becomes "RANG 0.1".
-            Return gpib.SendReceiveDouble(":SENS:VOLT:DC:RANG:AUTO 0;:SENS:VOLT:DC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
+            ' READ? measures the active function, so the function is selected first. Autorange is
+            ' switched off before the range is set, and READ? follows on the same line, so the
+            ' reading uses the new range. en-US formatting gives a decimal point, e.g. 0.1 becomes
+            ' "RANG 0.1".
+            Return gpib.SendReceiveDouble(":SENS:FUNC 'VOLT:DC';:SENS:VOLT:DC:RANG:AUTO 0;:SENS:VOLT:DC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
         Else
             ' MEAS? configures the function with autorange on and returns a single reading.
             Return gpib.SendReceiveDouble(":SENS:VOLT:DC:RANG:AUTO 1;:MEAS:VOLT:DC?")
@@ -74,7 +75,7 @@ Public Class cls_Keithley2000
     Public Overrides Function getSpannungAC(range As Double) As Double
         ExceptOnNotConnected()
         If Not range = Nothing Then
-            Return gpib.SendReceiveDouble(":SENS:VOLT:AC:RANG:AUTO 0;:SENS:VOLT:AC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
+            Return gpib.SendReceiveDouble(":SENS:FUNC 'VOLT:AC';:SENS:VOLT:AC:RANG:AUTO 0;:SENS:VOLT:AC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
         Else
             Return gpib.SendReceiveDouble(":SENS:VOLT:AC:RANG:AUTO 1;:MEAS:VOLT:AC?")
         End If
@@ -82,7 +83,7 @@ Public Class cls_Keithley2000
     Public Overrides Function getStromDC(range As Double) As Double
         ExceptOnNotConnected()
         If Not range = Nothing Then
-            Return gpib.SendReceiveDouble(":SENS:CURR:DC:RANG:AUTO 0;:SENS:CURR:DC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
+            Return gpib.SendReceiveDouble(":SENS:FUNC 'CURR:DC';:SENS:CURR:DC:RANG:AUTO 0;:SENS:CURR:DC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
         Else
             Return gpib.SendReceiveDouble(":SENS:CURR:DC:RANG:AUTO 1;:MEAS:CURR:DC?")
         End If
@@ -90,7 +91,7 @@ Public Class cls_Keithley2000
     Public Overrides Function getStromAC(range As Double) As Double
         ExceptOnNotConnected()
         If Not range = Nothing Then
-            Return gpib.SendReceiveDouble(":SENS:CURR:AC:RANG:AUTO 0;:SENS:CURR:AC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
+            Return gpib.SendReceiveDouble(":SENS:FUNC 'CURR:AC';:SENS:CURR:AC:RANG:AUTO 0;:SENS:CURR:AC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
         Else
             Return gpib.SendReceiveDouble(":SENS:CURR:AC:RANG:AUTO 1;:MEAS:CURR:AC?")
         End If
@@ -98,9 +99,9 @@ Public Class cls_Keithley2000
     Public Overrides Function getWiderstand(range As Double) As Double
         ExceptOnNotConnected()
         If Not range = Nothing Then
-            Return gpib.SendReceiveDouble(":SENS:RES:AC:RANG:AUTO 0;:SENS:RES:AC:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
+            Return gpib.SendReceiveDouble(":SENS:FUNC 'RES';:SENS:RES:RANG:AUTO 0;:SENS:RES:RANG " + Convert.ToString(range, New Globalization.CultureInfo("en-US")) + ";:READ?")
         Else
-            Return gpib.SendReceiveDouble(":SENS:RES:AC:RANG:AUTO 1;:MEAS:RES:AC?")
+            Return gpib.SendReceiveDouble(":SENS:RES:RANG:AUTO 1;:MEAS:RES?")
         End If
     End Function
     ''' <summary>

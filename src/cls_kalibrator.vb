@@ -141,7 +141,7 @@ Public Class cls_martel3001
         ' A magnitude up to and including 10 selects the 10 V range. For example, -10 still
         ' uses 10 V, while 12 or -12 use 100 V.
         If Math.Abs(range) <= 10 Then
-            Me.gpib.Send("ISO_MEAS DC10V")
+            Me.gpib.SendReceive("ISO_MEAS DC10V")
         Else
             Me.gpib.SendReceive("ISO_MEAS DC100V")
         End If

@@ -36,10 +36,11 @@ Public MustInherit Class cls_matrix
     ''' <summary>
     ''' Setup text is split on single spaces: the type name first, then the address, then numeric
     ''' settings, each converted with Convert.ToInt16, so non-numeric or out-of-range words throw.
+    ''' LXI_Matrix reads one setting and SH-SW_Matrix three; fewer entries throw the message below.
     ''' </summary>
     Public Shared Function Create(ByVal initializer As String) As cls_matrix
         Dim ini As String() = Split(initializer, " ")
-        If ini.Length < 2 Then Throw New Exception("Der Initialisierungsstring für IO hat zu wenige Einträge")
+        If ini.Length < 2 OrElse (LXI_Matrix.isType(ini(0)) AndAlso ini.Length < 3) OrElse (SH_Sw_Matrix.isType(ini(0)) AndAlso ini.Length < 5) Then Throw New Exception("Der Initialisierungsstring für IO hat zu wenige Einträge")
         ' LXI_Matrix is tested first, so the first class whose isType accepts the name is created.
         If LXI_Matrix.isType(ini(0)) Then Return New LXI_Matrix(ini(1), System.Convert.ToInt16(ini(2)))
         If SH_Sw_Matrix.isType(ini(0)) Then Return New SH_Sw_Matrix(ini(1), System.Convert.ToInt16(ini(2)), System.Convert.ToInt16(ini(3)), System.Convert.ToInt16(ini(4)))

@@ -7,16 +7,25 @@ Public Class GpibGeraeteTests
     Public Sub Keithley2000_Karte0_misst_mit_und_ohne_Bereich()
         Using geraet As Instrument = Instrument.Gpib(16)
             geraet.Antworten(":SENS:VOLT:DC:RANG:AUTO 1;:MEAS:VOLT:DC?") = "+1.234E+00"
-            geraet.Antworten(":SENS:VOLT:DC:RANG:AUTO 0;:SENS:VOLT:DC:RANG 0.1;:READ?") = "-5.0E-02"
+            geraet.Antworten(":SENS:FUNC 'VOLT:DC';:SENS:VOLT:DC:RANG:AUTO 0;:SENS:VOLT:DC:RANG 0.1;:READ?") = "-5.0E-02"
+            geraet.Antworten(":SENS:FUNC 'CURR:DC';:SENS:CURR:DC:RANG:AUTO 0;:SENS:CURR:DC:RANG 0.01;:READ?") = "+2.5E-03"
+            geraet.Antworten(":SENS:RES:RANG:AUTO 1;:MEAS:RES?") = "+1.0E+03"
+            geraet.Antworten(":SENS:FUNC 'RES';:SENS:RES:RANG:AUTO 0;:SENS:RES:RANG 1000;:READ?") = "+9.99E+02"
             geraet.Antworten(":SYST:ERR?") = "0,""No error"""
             Dim mm As cls_Multimeter = cls_Multimeter.Create({"keithley2000", "0", "16"})
             mm.Connect()
             Assert.Equal(1.234, mm.getSpannungDC(0))
+            ' A reading with a range selects its function first, as READ? measures the active one.
+            Assert.Equal(0.0025, mm.getStromDC(0.01))
             Assert.Equal(-0.05, mm.getSpannungDC(0.1))
+            Assert.Equal(1000.0, mm.getWiderstand(0))
+            Assert.Equal(999.0, mm.getWiderstand(1000))
             mm.Reset()
             Assert.Equal("0,""No error""", mm.GetError().TrimEnd())
             mm.Disconnect()
-            Assert.Equal({":SENS:VOLT:DC:RANG:AUTO 1;:MEAS:VOLT:DC?", ":SENS:VOLT:DC:RANG:AUTO 0;:SENS:VOLT:DC:RANG 0.1;:READ?", "*RST", ":SYST:ERR?"}, geraet.Befehle(4))
+            Assert.Equal({":SENS:VOLT:DC:RANG:AUTO 1;:MEAS:VOLT:DC?", ":SENS:FUNC 'CURR:DC';:SENS:CURR:DC:RANG:AUTO 0;:SENS:CURR:DC:RANG 0.01;:READ?",
+                          ":SENS:FUNC 'VOLT:DC';:SENS:VOLT:DC:RANG:AUTO 0;:SENS:VOLT:DC:RANG 0.1;:READ?", ":SENS:RES:RANG:AUTO 1;:MEAS:RES?",
+                          ":SENS:FUNC 'RES';:SENS:RES:RANG:AUTO 0;:SENS:RES:RANG 1000;:READ?", "*RST", ":SYST:ERR?"}, geraet.Befehle(7))
         End Using
     End Sub
 
@@ -138,7 +147,8 @@ Public Class GpibGeraeteTests
             Assert.Contains("Das Gerät ist nicht verbunden.", Assert.Throws(Of Exception)(Sub() kal.Disconnect()).Message)
             kal.Connect()
             Assert.Contains("Das Gerät ist bereits verbunden.", Assert.Throws(Of Exception)(Sub() kal.Connect()).Message)
-            Assert.Contains("Fehler beim Empfangen der Antwort des Befehls - VAL?", Assert.Throws(Of Exception)(Function() kal.getSpannungEingang(5)).Message)
+            ' The 10 V range command is answered, as the 100 V one is, so its reply is read first.
+            Assert.Contains("Fehler beim Empfangen der Antwort des Befehls - ISO_MEAS DC10V", Assert.Throws(Of Exception)(Function() kal.getSpannungEingang(5)).Message)
         End Using
     End Sub
 
