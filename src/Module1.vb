@@ -48,27 +48,27 @@ Module Module1
     ''' </summary>
     Public Sub enter(ByRef s As String, ByRef maxlen As Short, ByRef l As Short, ByRef addr As Short, ByRef status As Short)
 
-        Dim tmp2 As Integer
-        Dim tmp3 As Integer
+        Dim st As Integer
+        Dim n As Integer
 
         s = Space(maxlen)
-        IEenter(s, maxlen, tmp3, addr, tmp2)
-        l = tmp3
+        IEenter(s, maxlen, n, addr, st)
+        l = n
         s = Left(s, l)
-        status = tmp2
+        status = st
 
     End Sub
 
     Public Sub receive(ByRef s As String, ByRef maxlen As Short, ByRef l As Short, ByRef status As Short)
 
-        Dim tmp2 As Integer
-        Dim tmp3 As Integer
+        Dim st As Integer
+        Dim n As Integer
 
         s = Space(maxlen)
-        IEreceive(s, maxlen, tmp3, tmp2)
-        l = tmp3
+        IEreceive(s, maxlen, n, st)
+        l = n
         s = Left(s, l)
-        status = tmp2
+        status = st
 
     End Sub
 
@@ -95,21 +95,21 @@ Module Module1
     ''' </summary>
     Public Sub spoll(addr As Short, ByRef poll As Short, ByRef status As Short)
 
-        Dim tmp2 As Integer
-        Dim tmp3 As Integer
+        Dim st As Integer
+        Dim p As Integer
 
-        IEspoll(addr, tmp3, tmp2)
-        poll = tmp3
-        status = tmp2
+        IEspoll(addr, p, st)
+        poll = p
+        status = st
 
     End Sub
 
     Public Sub ppoll(ByRef poll As Short)
 
-        Dim s As Integer
+        Dim p As Integer
 
-        IEppoll(s)
-        poll = s
+        IEppoll(p)
+        poll = p
 
     End Sub
 
@@ -121,7 +121,7 @@ Module Module1
     Public Sub tarray(ByRef buf As Object, count As Integer, eoi As Short, ByRef status As Short)
 
         Dim lim As Object
-        Dim x As Integer
+        Dim st As Integer
         Dim i As Object
         Dim temp(0 To 32767) As Short
 
@@ -135,8 +135,8 @@ Module Module1
         For i = 1 To lim
             temp(i - 1) = buf(i)
         Next i
-        IEtarray(temp(0), count, eoi, x)
-        status = x
+        IEtarray(temp(0), count, eoi, st)
+        status = st
     End Sub
 
     ''' <summary>
@@ -148,12 +148,12 @@ Module Module1
 
         Dim lim As Object
         Dim i As Object
-        Dim x, y As Integer
+        Dim st, n As Integer
         Dim temp(0 To 32767) As Short
 
-        IErarray(temp(0), count, y, x)
-        l = y
-        status = x
+        IErarray(temp(0), count, n, st)
+        l = n
+        status = st
         If (l And 1) = 0 Then
             lim = l / 2
         Else
