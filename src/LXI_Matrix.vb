@@ -57,7 +57,7 @@ Public Class LXI_Matrix
 
 
     Public Overrides Sub Disconnect()
-        Dim ret As Integer = PicmlxModule.Disconnect(Me.session)
+        PicmlxModule.Disconnect(Me.session)
     End Sub
 
     ''' <summary>

@@ -58,8 +58,8 @@ Public Class SH_Sw_Matrix
     Public Overrides Sub Set_Bit(ByVal bit As Integer, ByVal ein As Boolean)
         Dim ret As Integer
         ' Bits count from 1 along x first: with anz_x=4, bit 6 gives y=(5\4)+1=2 and x=6-4*1=2.
-        Dim y As Integer = System.Convert.ToInt16((bit - 1) \ anz_x + 1)
-        Dim x As Integer = System.Convert.ToInt16(bit - anz_x * (y - 1))
+        Dim y As Integer = (bit - 1) \ anz_x + 1
+        Dim x As Integer = bit - anz_x * (y - 1)
         ' A return code other than 0 means the switch failed.
         ret = matrixDevice.crosspoint_set(x, y, ein)
         If ret <> 0 Then Throw New Exception("Konnte SH-Sw Matrix Bit nicht setzen: X=" & x & " Y=" & y)

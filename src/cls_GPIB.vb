@@ -125,13 +125,12 @@ Public Class cls_gpib
             antwort = rd
         Else
             If Karten_Art = 1 Then
-                rd = Space(100)
                 Dim readin As Integer
-                Dim darg As Integer
-                IEenter(rd, 100, readin, adresse, darg)
+                Dim status As Integer
+                IEenter(rd, 100, readin, adresse, status)
 
-                ' A non-zero darg counts as a read failure.
-                If darg Then Throw New Exception((New StackTrace).GetFrame(1).GetMethod().Name & "Fehler beim Empfangen der Antwort des Befehls - " + command)
+                ' A non-zero status counts as a read failure.
+                If status Then Throw New Exception((New StackTrace).GetFrame(1).GetMethod().Name & "Fehler beim Empfangen der Antwort des Befehls - " + command)
                 antwort = rd
             End If
 
