@@ -153,12 +153,12 @@ Public Class cls_ScpiTcp
     Public Function SendReceiveDouble(ByVal cmd As String) As Double
 
         Dim cultureUS As New CultureInfo("en-US")
-        Dim werR As String
+        Dim wert As String
         ' Strips spaces, "V1" and "A", then parses with "." as decimal separator, so "+1.25 A"
         ' gives 1.25. Any other leftover text throws FormatException.
-        werR = Me.SendReceive(cmd).Replace(" ", "").Replace("V1", "").Replace("A", "")
+        wert = Me.SendReceive(cmd).Replace(" ", "").Replace("V1", "").Replace("A", "")
 
-        Return Convert.ToDouble(werR, cultureUS)
+        Return Convert.ToDouble(wert, cultureUS)
 
     End Function
 

@@ -179,13 +179,13 @@ Public Class EltroTecLed
         Dim gefundeneBaudrate As Integer = 0
 
         For Each _baudrate As Integer In [Enum].GetValues(GetType(Baudrate))
-            Dim fwVersion As String = String.Empty
+            Dim hwVersion As String = String.Empty
 
             Try
                 Me.ComPort.BaudRate = _baudrate
-                fwVersion = Me.ReadHwVersion
+                hwVersion = Me.ReadHwVersion
 
-                If Not String.IsNullOrEmpty(fwVersion) Then
+                If Not String.IsNullOrEmpty(hwVersion) Then
                     gefundeneBaudrate = _baudrate
                     Exit For
                 End If
@@ -503,13 +503,13 @@ Public Class MatrixVison_CAM
         ' Each line describes one point as "x;y;farbe;name", and Point_NR is a zero-based line
         ' index. Only the five listed colour names are written. Any other name leaves the file
         ' unchanged. Always returns Nothing.
-        Dim InhaltTxddatei() As String = System.IO.File.ReadAllLines(Filename)
-        Dim string_splitted() As String = InhaltTxddatei(Point_NR).ToString.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
+        Dim InhaltTxtdatei() As String = System.IO.File.ReadAllLines(Filename)
+        Dim string_splitted() As String = InhaltTxtdatei(Point_NR).ToString.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
         Dim x As Int16 = Convert.ToInt16(string_splitted(0))
         Dim y As Int16 = Convert.ToInt16(string_splitted(1))
         If farbe = "Rot" Or farbe = "Grün" Or farbe = "Gelb" Or farbe = "kein Licht" Or farbe = "nur Licht" Then
-            InhaltTxddatei(Point_NR) = x & ";" & y & ";" & farbe & ";" & Name
-            System.IO.File.WriteAllLines(Filename, InhaltTxddatei)
+            InhaltTxtdatei(Point_NR) = x & ";" & y & ";" & farbe & ";" & Name
+            System.IO.File.WriteAllLines(Filename, InhaltTxtdatei)
         End If
 
         Return Nothing

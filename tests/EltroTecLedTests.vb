@@ -24,19 +24,19 @@ Public Class EltroTecLedTests
         End While
         pruefer = New SerialPort(ordner & "/B") With {.NewLine = vbCrLf}
         pruefer.Open()
-        Dim antworten_ As New Thread(Sub()
-                                         Try
-                                             While True
-                                                 Dim zeile As String = pruefer.ReadLine()
-                                                 SyncLock befehle
-                                                     befehle.Add(zeile)
-                                                 End SyncLock
-                                                 If antworten.ContainsKey(zeile) Then pruefer.Write(antworten(zeile) & vbCrLf)
-                                             End While
-                                         Catch ex As Exception
-                                         End Try
-                                     End Sub) With {.IsBackground = True}
-        antworten_.Start()
+        Dim bedienung As New Thread(Sub()
+                                        Try
+                                            While True
+                                                Dim zeile As String = pruefer.ReadLine()
+                                                SyncLock befehle
+                                                    befehle.Add(zeile)
+                                                End SyncLock
+                                                If antworten.ContainsKey(zeile) Then pruefer.Write(antworten(zeile) & vbCrLf)
+                                            End While
+                                        Catch ex As Exception
+                                        End Try
+                                    End Sub) With {.IsBackground = True}
+        bedienung.Start()
         led = New EltroTecLed(ordner & "/A")
     End Sub
 
